@@ -10,3 +10,29 @@ Public Module Ambiente
         Return pasta
     End Function
 End Module
+
+''' <summary>
+''' A stand-in of stubs/ started with Debian's Python, ready once its port answers.
+''' </summary>
+Public Class Servidor
+    Implements IDisposable
+    Private ReadOnly Processo As Process
+
+    Public Sub New(Script As String, Porta As Integer, Argumentos As String)
+        Processo = Process.Start(New ProcessStartInfo("/usr/bin/python3", Path.Combine(Raiz, "stubs", Script) & " " & Argumentos) With {.UseShellExecute = False})
+        For i = 1 To 100
+            Try
+                Using c As New Net.Sockets.TcpClient("127.0.0.1", Porta)
+                End Using
+                Return
+            Catch ex As Net.Sockets.SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not Processo.HasExited Then Processo.Kill()
+        Processo.WaitForExit()
+    End Sub
+End Class
