@@ -36,3 +36,25 @@ Public Class Servidor
         Processo.WaitForExit()
     End Sub
 End Class
+
+''' <summary>
+''' The SQL Server stand-in, started once for the tests that use it, with the central schema and
+''' the example's company database (Empresa) loaded.
+''' </summary>
+Public Class BancoFixture
+    Implements IDisposable
+    Public ReadOnly Dados As String = NovaPasta()
+    Private ReadOnly Tds As New Servidor("tds_server.py", 11433, Dados &
+        " --carrega CPEvdelix=" & Path.Combine(Raiz, "001_CPEvdelixClienteEngine", "sql", "CPEvdelix.sql") &
+        " --carrega Empresa=" & Path.Combine(Raiz, "exemplo", "empresa.sql"))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Tds.Dispose()
+        SqlClient.SqlConnection.ClearAllPools()
+    End Sub
+End Class
+
+<CollectionDefinition("Banco")>
+Public Class BancoColecao
+    Implements ICollectionFixture(Of BancoFixture)
+End Class
