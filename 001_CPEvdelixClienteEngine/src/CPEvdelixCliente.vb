@@ -741,7 +741,7 @@ Public Class CPEvdelixCliente
                         Param = New SqlClient.SqlParameter
                         Param.ParameterName = "@Tamanho"
                         Param.DbType = DbType.Double
-                        Param.Value = FileLen(GetINISessao(Secao, "CaminhoBK", "") & "\" & WCnpj(CInt(Right(Secao, 1))) & DataAgendada.ToString("ddMMyyyyHHmm") & ".Zip")
+                        Param.Value = FileLen(GetINISessao(Secao, "CaminhoBK", "") & "\" & WCnpj(CInt(Right(Secao, 1))) & DataAgendada.ToString("ddMMyyyyHHmm") & ".zip")
                         CmdExt.Parameters.Add(Param)
 
                         Param = New SqlClient.SqlParameter
