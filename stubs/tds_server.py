@@ -60,7 +60,7 @@ def tokens(sql):
 
 
 def operand(tok):
-    return tok is not None and (tok[0].isalnum() or tok[0] in "'@[_" or tok.startswith('add('))
+    return tok is not None and (tok[0].isalnum() or tok[0] in "'@[_")
 
 
 def translate(sql, params):
@@ -93,7 +93,7 @@ def translate(sql, params):
                 if right.startswith('@'):
                     values.append(params[right[1:].lower()])
                     right = '?'
-                out[-1] = 'add(%s, %s)' % (out[-1], right)
+                out[-1] = 'tsql_add(%s, %s)' % (out[-1], right)
                 i = j + 1
                 continue
         out.append(tok)
@@ -129,7 +129,7 @@ def open_database(name, create=False):
     db = sqlite3.connect(path, timeout=30, isolation_level=None, check_same_thread=False,
                          detect_types=sqlite3.PARSE_DECLTYPES)
     db.create_function('getdate', 0, lambda: date_text(datetime.datetime.now()))
-    db.create_function('add', 2, add)
+    db.create_function('tsql_add', 2, add)
     db.execute('create table if not exists _procedures (name text primary key, params text, body text)')
     db.execute("attach ':memory:' as sys")
     db.execute('create table sys.database_files (name text, physical_name text, type int)')

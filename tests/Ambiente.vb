@@ -48,6 +48,11 @@ Public Class BancoFixture
         " --carrega CPEvdelix=" & Path.Combine(Raiz, "001_CPEvdelixClienteEngine", "sql", "CPEvdelix.sql") &
         " --carrega Empresa=" & Path.Combine(Raiz, "exemplo", "empresa.sql"))
 
+    Public Sub New()
+        ' A failed connection of an earlier test leaves the pool refusing for a while.
+        SqlClient.SqlConnection.ClearAllPools()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Tds.Dispose()
         SqlClient.SqlConnection.ClearAllPools()
