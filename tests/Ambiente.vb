@@ -19,17 +19,23 @@ Public Class Servidor
     Private ReadOnly Processo As Process
 
     Public Sub New(Script As String, Porta As Integer, Argumentos As String)
+        If Responde(Porta) Then Throw New InvalidOperationException("Port " & Porta & " is taken by another server.")
         Processo = Process.Start(New ProcessStartInfo("/usr/bin/python3", Path.Combine(Raiz, "stubs", Script) & " " & Argumentos) With {.UseShellExecute = False})
         For i = 1 To 100
-            Try
-                Using c As New Net.Sockets.TcpClient("127.0.0.1", Porta)
-                End Using
-                Return
-            Catch ex As Net.Sockets.SocketException
-                Threading.Thread.Sleep(100)
-            End Try
+            If Responde(Porta) Then Return
+            Threading.Thread.Sleep(100)
         Next
     End Sub
+
+    Private Shared Function Responde(Porta As Integer) As Boolean
+        Try
+            Using c As New Net.Sockets.TcpClient("127.0.0.1", Porta)
+            End Using
+            Return True
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Processo.HasExited Then Processo.Kill()
