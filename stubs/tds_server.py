@@ -19,7 +19,6 @@ import re
 import socketserver
 import sqlite3
 import struct
-import threading
 
 DATA = '.'
 COLLATION = bytes([0x09, 0x04, 0xD0, 0x00, 0x34])  # SQL_Latin1_General_CP1_CI_AS, code page 1252
@@ -52,7 +51,7 @@ sqlite3.register_adapter(datetime.datetime, date_text)
 sqlite3.register_converter('bit', lambda v: bool(int(v)))
 sqlite3.register_converter('datetime', lambda v: datetime.datetime.fromisoformat(v.decode()))
 
-TOKEN = re.compile(r"""(N?'(?:[^']|'')*')|(\[[^\]]*\])|(@\w+)|(\w+)|(\s+)|(.)""", re.S)
+TOKEN = re.compile(r"""('(?:[^']|'')*')|(\[[^\]]*\])|(@\w+)|(\w+)|(\s+)|(.)""", re.S)
 
 
 def tokens(sql):
@@ -65,22 +64,22 @@ def operand(tok):
 
 def translate(sql, params):
     """T-SQL statement to SQLite: positional parameters looked up without regard to case."""
+    def parameter(tok):
+        if tok[1:].lower() not in params:
+            raise SqlError("Must declare the scalar variable \"%s\"." % tok, 137)
+        values.append(params[tok[1:].lower()])
+        return '?'
+
     sql = re.sub(r'\bint\s+identity\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+primary\s+key)?',
                  'integer primary key autoincrement', sql, flags=re.I)
-    sql = re.sub(r'\(\s*max\s*\)', '', sql, flags=re.I)
     top = re.match(r'\s*select\s+top\s+(\d+)\s', sql, re.I)
     if top:
         sql = 'select ' + sql[top.end():] + ' limit ' + top.group(1)
     out, values, toks, i = [], [], tokens(sql), 0
     while i < len(toks):
         tok = toks[i]
-        if tok.startswith("N'"):
-            tok = tok[1:]
-        elif tok.startswith('@'):
-            if tok[1:].lower() not in params:
-                raise SqlError("Must declare the scalar variable \"%s\"." % tok, 137)
-            values.append(params[tok[1:].lower()])
-            tok = '?'
+        if tok.startswith('@'):
+            tok = parameter(tok)
         if tok == '+':
             j = i + 1
             while j < len(toks) and toks[j].isspace():
@@ -89,10 +88,7 @@ def translate(sql, params):
             if operand(prev) and j < len(toks) and operand(toks[j]):
                 while out[-1].isspace():
                     out.pop()
-                right = toks[j][1:] if toks[j].startswith("N'") else toks[j]
-                if right.startswith('@'):
-                    values.append(params[right[1:].lower()])
-                    right = '?'
+                right = parameter(toks[j]) if toks[j].startswith('@') else toks[j]
                 out[-1] = 'tsql_add(%s, %s)' % (out[-1], right)
                 i = j + 1
                 continue
@@ -145,8 +141,6 @@ class Result:
 
 def run_statement(db, sql, params):
     """One statement; gives a Result, or None for statements that give nothing."""
-    if re.match(r'\s*set\s', sql, re.I):
-        return None
     proc = re.match(r'\s*create\s+proc(?:edure)?\s+([\w\[\].]+)(.*?)\bas\b(.*)$', sql, re.I | re.S)
     if proc:
         names = ' '.join(p.lower() for p in re.findall(r'@(\w+)', proc.group(2)))
@@ -197,16 +191,17 @@ def run_procedure(db, name, params):
         raise SqlError("Could not find stored procedure '%s'." % name, 2812)
     declared = {p: None for p in row[0].split()}
     declared.update(params)
-    body = re.sub(r'^\s*begin\b|\bend\s*;?\s*$', '', row[1], flags=re.I)
-    return run_batch(db, body, declared)
+    return run_batch(db, row[1], declared)
 
 
 def load(name, script, loaded):
     if name not in loaded and os.path.exists(database_path(name)):
         os.remove(database_path(name))
     loaded.add(name)
+    db = open_database(name, create=True)
     with open(script, encoding='utf-8-sig') as f:
-        run_batch(open_database(name, create=True), f.read(), {})
+        run_batch(db, f.read(), {})
+    db.close()
 
 
 # ---------------------------------------------------------------- TDS side
@@ -249,24 +244,21 @@ def column_kind(values):
         return 'float'
     if isinstance(first, datetime.datetime) or (isinstance(first, str) and DATE_TEXT.match(first)):
         return 'datetime'
-    if isinstance(first, bytes):
-        return 'binary'
     return 'text'
 
 
 TYPE_INFO = {
     'bit': bytes([0x68, 1]), 'int': bytes([0x26, 4]), 'bigint': bytes([0x26, 8]),
     'float': bytes([0x6D, 8]), 'datetime': bytes([0x6F, 8]),
-    'binary': bytes([0xA5]) + struct.pack('<H', 8000),
     'text': bytes([0xE7]) + struct.pack('<H', 8000) + COLLATION,
 }
 
 
 def encode_value(kind, value):
-    if kind in ('text', 'binary'):
+    if kind == 'text':
         if value is None:
             return b'\xff\xff'
-        data = str(value).encode('utf-16-le') if kind == 'text' else bytes(value)
+        data = str(value).encode('utf-16-le')
         return struct.pack('<H', len(data)) + data
     if value is None:
         return b'\x00'
@@ -310,63 +302,28 @@ class Reader:
     def text(self, chars):
         return self.take(chars * 2).decode('utf-16-le')
 
-    def plp(self):
-        total = self.unpack('<Q')
-        if total == 0xFFFFFFFFFFFFFFFF:
-            return None
-        data = b''
-        while True:
-            size = self.unpack('<I')
-            if size == 0:
-                return data
-            data += self.take(size)
-
     def value(self):
         """TYPE_INFO then the value of one RPC parameter."""
         kind = self.unpack('<B')
-        if kind in (0x26, 0x68, 0x6D, 0x6F, 0x24, 0x6E):  # INTN BITN FLTN DATETIMN GUIDN MONEYN
+        if kind in (0x26, 0x68, 0x6D, 0x6F):  # INTN BITN FLTN DATETIMN
             self.take(1)
-            size = self.unpack('<B')
-            data = self.take(size)
-            if size == 0:
+            data = self.take(self.unpack('<B'))
+            if not data:
                 return None
             if kind == 0x26:
                 return int.from_bytes(data, 'little', signed=True)
             if kind == 0x68:
                 return data[0] != 0
             if kind == 0x6D:
-                return struct.unpack('<d' if size == 8 else '<f', data)[0]
-            if kind == 0x6F:
-                days, ticks = struct.unpack('<iI', data) if size == 8 else struct.unpack('<HH', data)
-                if size == 4:
-                    ticks *= 60 * 300
-                return EPOCH + datetime.timedelta(days=days, seconds=ticks / 300)
-            if kind == 0x6E:
-                return int.from_bytes(data[4:] + data[:4] if size == 8 else data, 'little', signed=True) / 10000
-            return data.hex()
-        if kind in (0x6A, 0x6C):  # DECIMALN NUMERICN
-            self.take(1)
-            scale = self.take(2)[1]
-            size = self.unpack('<B')
-            if size == 0:
+                return struct.unpack('<d' if len(data) == 8 else '<f', data)[0]
+            days, ticks = struct.unpack('<iI', data)
+            return EPOCH + datetime.timedelta(days=days, seconds=ticks / 300)
+        if kind in (0xE7, 0xA7):  # NVARCHAR VARCHAR
+            self.take(7)
+            length = self.unpack('<H')
+            if length == 0xFFFF:
                 return None
-            data = self.take(size)
-            number = int.from_bytes(data[1:], 'little') / 10 ** scale
-            return number if data[0] else -number
-        if kind in (0xE7, 0xEF, 0xA7, 0xAF, 0xA5, 0xAD):  # n/var/char, var/binary
-            size = self.unpack('<H')
-            if kind not in (0xA5, 0xAD):
-                self.take(5)
-            if size == 0xFFFF:
-                data = self.plp()
-            else:
-                length = self.unpack('<H')
-                data = None if length == 0xFFFF else self.take(length)
-            if data is None:
-                return None
-            if kind in (0xE7, 0xEF):
-                return data.decode('utf-16-le')
-            return data.decode('cp1252') if kind in (0xA7, 0xAF) else data
+            return self.take(length).decode('utf-16-le' if kind == 0xE7 else 'cp1252')
         raise SqlError('Parameter type 0x%02X is not supported by the stand-in.' % kind)
 
 
@@ -414,8 +371,6 @@ class Handler(socketserver.BaseRequestHandler):
                     self.batch(data)
                 elif kind == 0x03:
                     self.rpc(data)
-                elif kind == 0x06:
-                    self.send(done(0xFD, 0x20, None))
             except SqlError as e:
                 self.send(error_token(str(e), e.number) + done(0xFD, 0x02, None))
                 if kind == 0x10:
@@ -435,7 +390,7 @@ class Handler(socketserver.BaseRequestHandler):
     def login(self, data):
         self.packet_size = max(512, min(struct.unpack('<I', data[8:12])[0], 32767))
         start, chars = struct.unpack('<HH', data[68:72])
-        name = data[start:start + chars * 2].decode('utf-16-le') or 'master'
+        name = data[start:start + chars * 2].decode('utf-16-le')
         self.db = open_database(name)
         ack = b'\x01' + bytes([0x74, 0, 0, 4]) + b_varchar('Microsoft SQL Server') + bytes([15, 0, 7, 0xD0])
         size = str(self.packet_size).encode('utf-16-le')
