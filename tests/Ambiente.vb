@@ -49,8 +49,7 @@ End Class
 ''' </summary>
 Public Class BancoFixture
     Implements IDisposable
-    Public ReadOnly Dados As String = NovaPasta()
-    Private ReadOnly Tds As New Servidor("tds_server.py", 11433, Dados &
+    Private ReadOnly Tds As New Servidor("tds_server.py", 11433, NovaPasta() &
         " --carrega CPEvdelix=" & Path.Combine(Raiz, "001_CPEvdelixClienteEngine", "sql", "CPEvdelix.sql") &
         " --carrega Empresa=" & Path.Combine(Raiz, "exemplo", "empresa.sql"))
 

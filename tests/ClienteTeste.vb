@@ -49,8 +49,9 @@ Public Class ClienteTeste
         c.Tempo = 5
         Assert.False(c.getOffLine)
         c.TestaSessao("Conexao0", Today.AddHours(12), 0)
-        Assert.IsType(Of Date)(Cliente()("UltimoPing"))
-        Assert.Equal(False, Cliente()("SyncAberto"))
+        Dim cli = Cliente()
+        Assert.IsType(Of Date)(cli("UltimoPing"))
+        Assert.Equal(False, cli("SyncAberto"))
         Dim config = Linhas("Config").Single()
         Assert.Equal({Cnpj, "Conexao0", "127.0.0.1,11433", "Empresa", "", Backup, False, "08:00", 0}, config.Values.Skip(1).Take(9).ToArray())
         Assert.Empty(Zips())
@@ -94,8 +95,9 @@ Public Class ClienteTeste
         c.Tempo = 5
         c.TestaSessao("Conexao0", Today.AddHours(12), 0)
         Assert.Single(Zips())
-        Assert.Equal(False, Cliente()("FazBackup"))
-        Assert.StartsWith("Backup Executado com Sucesso;Solicitado Backup Manual ", Cliente()("Msg"))
+        Dim cli = Cliente()
+        Assert.Equal(False, cli("FazBackup"))
+        Assert.StartsWith("Backup Executado com Sucesso;Solicitado Backup Manual ", cli("Msg"))
     End Sub
 
     <Fact>
@@ -107,13 +109,15 @@ Public Class ClienteTeste
         SetINISessao("Conexao0", "HoraBK", "09:00")
         c.TestaSessao("Conexao0", Today.AddHours(12), 0)
         Dim config = Linhas("Config").Single()
-        Assert.Equal({3, "Arquivo config.ini alterado;HoraBK alterado de: 08:00 para: 09:00;Alteração não confirmada"}, {Cliente()("Status"), Cliente()("Msg")})
+        Dim cli = Cliente()
+        Assert.Equal({3, "Arquivo config.ini alterado;HoraBK alterado de: 08:00 para: 09:00;Alteração não confirmada"}, {cli("Status"), cli("Msg")})
         Assert.Equal("08:00", config("HoraBK"))
         Assert.True(config("Data") > data)
         Executa("Update Config Set Erro = 1")
         c.TestaSessao("Conexao0", Today.AddHours(12), 0)
         config = Linhas("Config").Single()
-        Assert.Equal({1, "Arquivo config.ini alterado;HoraBK alterado de: 08:00 para: 09:00;Alteração confirmada"}, {Cliente()("Status"), Cliente()("Msg")})
+        cli = Cliente()
+        Assert.Equal({1, "Arquivo config.ini alterado;HoraBK alterado de: 08:00 para: 09:00;Alteração confirmada"}, {cli("Status"), cli("Msg")})
         Assert.Equal({"09:00", False}, {config("HoraBK"), config("Erro")})
     End Sub
 
@@ -122,8 +126,9 @@ Public Class ClienteTeste
         SetINISessao("Conexao0", "CaminhoBK", Path.Combine(Pasta, "ausente"))
         SetINISessao("Conexao0", "TipoBkp", "1")
         Call New CPEvdelixCliente().TestaSessao("Conexao0", Now, 0)
-        Assert.Equal(3, Cliente()("Status"))
-        Assert.StartsWith("Erro: ", Cliente()("Msg"))
+        Dim cli = Cliente()
+        Assert.Equal(3, cli("Status"))
+        Assert.StartsWith("Erro: ", cli("Msg"))
     End Sub
 
     <Fact>
@@ -135,7 +140,8 @@ Public Class ClienteTeste
         Assert.True(c.getOffLine)
         c.TestaSessao("Conexao0", Now, 0)
         Assert.Single(Zips())
-        Assert.Equal({Nothing, Nothing, Nothing}, {Cliente()("UltimoPing"), Cliente()("Status"), Cliente()("Msg")}.Select(Function(v) If(IsDBNull(v), Nothing, v)))
+        Dim cli = Cliente()
+        Assert.Equal({Nothing, Nothing, Nothing}, {cli("UltimoPing"), cli("Status"), cli("Msg")}.Select(Function(v) If(IsDBNull(v), Nothing, v)))
         Assert.Empty(Linhas("Processos"))
         Assert.Empty(Linhas("Config"))
     End Sub
