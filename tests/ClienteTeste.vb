@@ -180,4 +180,18 @@ Public Class ClienteSemBancoTeste
         Inicializa("Testes", Path.Combine(NovaPasta(), "config.ini"), "Conexao0", False)
         Assert.InRange(New CPEvdelixCliente().PegaData(), Now.AddSeconds(-5), Now.AddSeconds(5))
     End Sub
+
+    <Fact>
+    Public Sub SemCentralBackupDiarioSegue()
+        Dim pasta = NovaPasta()
+        File.WriteAllText(Path.Combine(pasta, "config.ini"), "[Conexao0]" & vbLf & "Servidor=127.0.0.1,11434" & vbLf & "Banco=Empresa" & vbLf &
+                          "CaminhoBK=" & pasta & vbLf & "HoraBK=08:00" & vbLf & "TipoBkp=0" & vbLf)
+        Inicializa("Testes", Path.Combine(pasta, "config.ini"), "Conexao0", False)
+        Using New Servidor("tds_server.py", 11434, NovaPasta() & " --porta 11434 --carrega Empresa=" & Path.Combine(Raiz, "exemplo", "empresa.sql"))
+            Dim c As New CPEvdelixCliente
+            c.Tempo = 5
+            c.TestaSessao("Conexao0", Today.AddHours(8), 0)
+        End Using
+        Assert.Single(Directory.GetFiles(pasta, "12345678000199*.zip"))
+    End Sub
 End Class

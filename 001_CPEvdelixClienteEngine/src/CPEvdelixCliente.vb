@@ -22,7 +22,7 @@ Public Class CPEvdelixCliente
         PegaCNPJ(True)
     End Sub
     Public Sub PegaCNPJ(Optional ByVal resetaUltAtualizacao As Boolean = False)
-        Dim ConPrincipal As SqlClient.SqlConnection
+        Dim ConPrincipal As SqlClient.SqlConnection = Nothing
         Dim CmdPrin As SqlClient.SqlCommand
         Dim RdPrin As SqlClient.SqlDataReader
 
@@ -85,10 +85,11 @@ Public Class CPEvdelixCliente
 
         Catch ex As Exception
             Erro(ex, "", "PegaCNPJ")
+            If ConPrincipal IsNot Nothing Then ConPrincipal.Dispose()
         End Try
     End Sub
     Private Sub Ping(ByVal i As Integer)
-        Dim ConExterno As SqlClient.SqlConnection
+        Dim ConExterno As SqlClient.SqlConnection = Nothing
         Dim CmdExt As SqlClient.SqlCommand
         Dim Param As SqlClient.SqlParameter
 
@@ -119,6 +120,8 @@ Public Class CPEvdelixCliente
 
         Catch ex As Exception
             Erro(ex, WCnpj(i), "Ping")
+        Finally
+            If ConExterno IsNot Nothing Then ConExterno.Dispose()
         End Try
     End Sub
     Public Sub TestaSessao(ByVal Secao As String, ByVal Horario As Date, ByVal I As Integer)
@@ -492,7 +495,7 @@ Public Class CPEvdelixCliente
         Finally
             CmdExt2.Dispose()
             CmdExt.Dispose()
-            ConExterno.Dispose()
+            If ConExterno IsNot Nothing Then ConExterno.Dispose()
         End Try
 
 
@@ -538,7 +541,7 @@ Public Class CPEvdelixCliente
         Dim CmdExt As New SqlClient.SqlCommand
         Dim Caminho As String = ""
         Dim Param As New SqlClient.SqlParameter
-        Dim ConExterno As SqlClient.SqlConnection
+        Dim ConExterno As SqlClient.SqlConnection = Nothing
 
         Try
             ConPrincipal = Dados.Conecta(Secao, "")
@@ -808,6 +811,7 @@ Public Class CPEvdelixCliente
                 ConPrincipal.Close()
                 ConPrincipal.Dispose()
             End If
+            If ConExterno IsNot Nothing Then ConExterno.Dispose()
         End Try
     End Sub
     ''' <summary>
@@ -816,7 +820,7 @@ Public Class CPEvdelixCliente
     ''' are only logged, never rethrown, so any catch block can call this.
     ''' </summary>
     Private Sub Erro(ByVal ex As Exception, Optional ByVal CNPJ As String = "", Optional ByVal Local As String = "")
-        Dim ConExterno As SqlClient.SqlConnection
+        Dim ConExterno As SqlClient.SqlConnection = Nothing
         Dim CmdExterno As SqlClient.SqlCommand
         Dim Param As SqlClient.SqlParameter
 
@@ -862,6 +866,7 @@ Public Class CPEvdelixCliente
         Catch ex2 As Exception
             Mensagem(ex2.Message & " - Erro", False)
         Finally
+            If ConExterno IsNot Nothing Then ConExterno.Dispose()
         End Try
 
     End Sub
@@ -926,7 +931,7 @@ Public Class CPEvdelixCliente
     ''' back, or the query throws.
     ''' </summary>
     Public Function PegaData(Optional ByVal WCnpj As String = "") As Date
-        Dim ConExterno As SqlClient.SqlConnection
+        Dim ConExterno As SqlClient.SqlConnection = Nothing
         Dim CmdExt As SqlClient.SqlCommand
 
         Try
@@ -965,7 +970,7 @@ Public Class CPEvdelixCliente
             Return Now
 
         Finally
-
+            If ConExterno IsNot Nothing Then ConExterno.Dispose()
         End Try
     End Function
 End Class
