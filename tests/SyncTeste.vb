@@ -90,4 +90,27 @@ Public Class SyncTeste
         Assert.Empty(Directory.GetFileSystemEntries(Servidor))
         Assert.True(File.Exists(Path.Combine(DirFtp, nome, nome & ".001")))
     End Sub
+
+    <Fact>
+    Public Sub ZipEmUsoFicaParaAProximaRodada()
+        Dim nome = Cnpj & "151220261500"
+        Zip(nome & ".zip", 2500000)
+        Using New FileStream(Path.Combine(Cliente, nome & ".zip"), FileMode.Open, FileAccess.Write, FileShare.None)
+            Sync(Cliente, False).Processa()
+        End Using
+        Assert.True(File.Exists(Path.Combine(Cliente, nome & ".zip")))
+        Sync(Cliente, False).Processa()
+        Assert.True(File.Exists(Path.Combine(Cliente, "Processados", nome & ".zip")))
+        Assert.True(File.Exists(Path.Combine(DirFtp, nome, nome & ".cpk")))
+    End Sub
+
+    <Fact>
+    Public Sub MilPedacosVaoParaAPastaDoZip()
+        Dim nome = Cnpj & "151220261600"
+        Directory.CreateDirectory(Path.Combine(Cliente, nome))
+        File.WriteAllLines(Path.Combine(Cliente, nome, nome & ".cpk"), {"1001", "Criado"})
+        File.WriteAllText(Path.Combine(Cliente, nome, nome & ".0001"), "z")
+        Sync(Cliente, False).Processa()
+        Assert.True(File.Exists(Path.Combine(DirFtp, nome, nome & ".0001")))
+    End Sub
 End Class

@@ -16,9 +16,9 @@ Public Class CPEvdelixCliente
         End Get
     End Property
     Public Sub New()
-        ' "0" keeps uploads on. Any other numeric value disables all central reporting for
-        ' every connection.
-        OffLine = IIf(GetINISessao("Log", "OffLine", "0") = 0, False, True)
+        ' "0", or a value that does not start with a number, keeps uploads on. Any other
+        ' numeric value disables all central reporting for every connection.
+        OffLine = IIf(Val(GetINISessao("Log", "OffLine", "0")) = 0, False, True)
         PegaCNPJ(True)
     End Sub
     Public Sub PegaCNPJ(Optional ByVal resetaUltAtualizacao As Boolean = False)

@@ -70,8 +70,8 @@ Public Class EvdelixSyncFTP
     Private Function EnviaFTP(ByVal arquivoOrigem As String, ByVal Secao As String) As Boolean
         Dim infoOrigem As New IO.FileInfo(arquivoOrigem)
         Dim nomeArquivo As String = infoOrigem.Name
-        ' This assumes a three-character extension. For example, "data.007" becomes "data".
-        Dim nomeBase As String = nomeArquivo.Substring(0, nomeArquivo.Length - 4)
+        ' The last extension is dropped. For example, "data.007" and "data.1007" become "data".
+        Dim nomeBase As String = Path.GetFileNameWithoutExtension(nomeArquivo)
         Dim fullDestino As String = DirRaizFTP & nomeBase & "/" & nomeArquivo
         Try
             Mensagem("Enviando para o FTP - " & arquivoOrigem)
@@ -237,12 +237,13 @@ Public Class EvdelixSyncFTP
         End If
         Try
             Dim resp As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
+            resp.Close()
         Catch ex As WebException
             Dim response As FtpWebResponse = DirectCast(ex.Response, FtpWebResponse)
-            If FtpStatusCode.ActionNotTakenFileUnavailable = response.StatusCode Then
+            If response IsNot Nothing AndAlso FtpStatusCode.ActionNotTakenFileUnavailable = response.StatusCode Then
                 Resultado = False
             End If
-            response.Close()
+            If response IsNot Nothing Then response.Close()
         End Try
         request = Nothing
         Return Resultado
@@ -293,6 +294,7 @@ Public Class EvdelixSyncFTP
                 request.Proxy = proxy
             End If
             Dim response As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
+            response.Close()
             DeletaDiretorio = True
         Catch ex As Exception
             Erro(ex, "deleta diretorio ftp")
@@ -312,6 +314,7 @@ Public Class EvdelixSyncFTP
                 request.Proxy = proxy
             End If
             Dim response As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
+            response.Close()
             DeletaArquivo = True
         Catch ex As Exception
             Erro(ex, "deleta arquivo ftp")
@@ -462,6 +465,8 @@ Public Class EvdelixSyncFTP
             End Using
         Catch ex As Exception
             Erro(ex, "Separa Arquivo")
+            ' Without every piece and the .cpk the zip must stay for the next run.
+            Throw
         End Try
     End Sub
 
@@ -544,6 +549,8 @@ Public Class EvdelixSyncFTP
                                 sw.WriteLine(Ultimo)
                                 sw.WriteLine(TotalFtp)
                             End Using
+                        Else
+                            StatusCliente = "Enviando"
                         End If
                     End If
                     ' For example, with Ultimo 4, total 10 and format "000", this gives
@@ -566,7 +573,8 @@ Public Class EvdelixSyncFTP
                             Ultimo = Sequencia
                             Using sw As New StreamWriter(ArquivoSplit, False)
                                 sw.WriteLine(TotalFtpControl)
-                                sw.WriteLine("Enviado")
+                                ' A .cpk whose upload failed above stays Criado, so it is sent again.
+                                sw.WriteLine(IIf(StatusCliente = "Criado", "Criado", "Enviado"))
                                 sw.WriteLine(Ultimo)
                                 sw.WriteLine(TotalFtp)
                             End Using

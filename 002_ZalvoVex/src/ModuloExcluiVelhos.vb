@@ -11,7 +11,7 @@ Public Module ModuloExcluiVelhos
             'Separa os arquivos por cnpj
             Dim separados = (
                From arq In lista
-               Group arq By cnp = arq.Name.Substring(0, 14) Into ListaAgrupada = Group
+               Group arq By cnp = Left(arq.Name, 14) Into ListaAgrupada = Group
             ).Select(Function(f) f.cnp) 'Pega só o CNPJ
             'Para cada CNPJ
             For Each cnpj In separados

@@ -178,7 +178,7 @@ Public Module ModuloUtil
       CaminhoINI = CaminhoConfig
       SessaoINI = Conexao
 
-      GeraLog = IIf(GetINI(CaminhoINI, "Log", "Gera", "0") = 0, False, True)
+      GeraLog = IIf(Val(GetINI(CaminhoINI, "Log", "Gera", "0")) = 0, False, True)
 
       Servidor = GetINIConfig("Servidor", String.Empty)
       Banco = GetINIConfig("Banco", String.Empty)
@@ -229,6 +229,9 @@ Public Module ModuloUtil
          End Using
          Return False
 
+      Catch ex As System.IO.EndOfStreamException
+         ' An empty file was opened exclusively, so it is free.
+         Return False
       Catch ex As Exception
          Return True
       End Try
