@@ -50,7 +50,7 @@ End Class
 Public Class BancoFixture
     Implements IDisposable
     Private ReadOnly Tds As New Servidor("tds_server.py", 11433, NovaPasta() &
-        " --carrega CPEvdelix=" & Path.Combine(Raiz, "001_CPEvdelixClienteEngine", "sql", "CPEvdelix.sql") &
+        " --carrega CPEvdelix=" & Path.Combine(Raiz, "CPEvdelixClienteEngine", "sql", "CPEvdelix.sql") &
         " --carrega Empresa=" & Path.Combine(Raiz, "exemplo", "empresa.sql"))
 
     Public Sub New()
