@@ -136,7 +136,6 @@ Public Class CPEvdelixCliente
         Dim Rd As SqlClient.SqlDataReader
         Dim Buscou As Boolean
         Dim Val As String = String.Empty
-        Dim CmdExt2 As New SqlClient.SqlCommand
         Dim ErroArq As Boolean = False
 
         Try
@@ -223,7 +222,6 @@ Public Class CPEvdelixCliente
 
             Catch ex As Exception
                 Erro(ex, WCnpj(I), "Testa Sessao")
-                CmdExt2.Dispose()
                 CmdExt.Dispose()
                 ConExterno.Close()
                 ConExterno.Dispose()
@@ -263,7 +261,6 @@ Public Class CPEvdelixCliente
             Catch ex As Exception
                 Erro(ex, WCnpj(I), "Testa Sessao 2")
                 Rd.Close()
-                CmdExt2.Dispose()
                 CmdExt.Dispose()
                 ConExterno.Close()
                 ConExterno.Dispose()
@@ -304,7 +301,6 @@ Public Class CPEvdelixCliente
 
                 Try
                     Rd = CmdExt.ExecuteReader
-                    Buscou = False
                     Buscou = Rd.HasRows
                     If Buscou Then
                         Rd.Read()
@@ -483,7 +479,6 @@ Public Class CPEvdelixCliente
 
                 Catch ex As Exception
                     Erro(ex, WCnpj(I), "Testa Sessao 3")
-                    CmdExt2.Dispose()
                     CmdExt.Dispose()
                     ConExterno.Close()
                     ConExterno.Dispose()
@@ -493,7 +488,6 @@ Public Class CPEvdelixCliente
         Catch ex As Exception
             Erro(ex, WCnpj(I), "Testa Sessao 4")
         Finally
-            CmdExt2.Dispose()
             CmdExt.Dispose()
             If ConExterno IsNot Nothing Then ConExterno.Dispose()
         End Try
@@ -630,12 +624,12 @@ Public Class CPEvdelixCliente
                     RdExt0.Close()
 
                     If OffLine = False Then
-                        Dim Param2 As New SqlClient.SqlParameter
-                        Param2.ParameterName = "@Inicio"
-                        Param2.DbType = DbType.DateTime
-                        Param2.Value = DataBK
+                        Dim ParamInicio As New SqlClient.SqlParameter
+                        ParamInicio.ParameterName = "@Inicio"
+                        ParamInicio.DbType = DbType.DateTime
+                        ParamInicio.Value = DataBK
 
-                        CmdExt0.Parameters.Add(Param2)
+                        CmdExt0.Parameters.Add(ParamInicio)
 
                         ' Status 2 and UltimoProcesso 1 mark the backup as started. The
                         ' completion update later sets UltimoProcesso 2, and Erro sets Status
@@ -649,11 +643,11 @@ Public Class CPEvdelixCliente
                         CmdExt0.CommandType = CommandType.Text
                         CmdExt0.CommandTimeout = 120
 
-                        Param2 = New SqlClient.SqlParameter
-                        Param2.ParameterName = "@Inicio"
-                        Param2.DbType = DbType.DateTime
-                        Param2.Value = DataBK
-                        CmdExt0.Parameters.Add(Param2)
+                        ParamInicio = New SqlClient.SqlParameter
+                        ParamInicio.ParameterName = "@Inicio"
+                        ParamInicio.DbType = DbType.DateTime
+                        ParamInicio.Value = DataBK
+                        CmdExt0.Parameters.Add(ParamInicio)
 
                         ParamCnpj = New SqlClient.SqlParameter
                         ParamCnpj.ParameterName = "@WCnpj"
@@ -662,24 +656,24 @@ Public Class CPEvdelixCliente
 
                         CmdExt0.Parameters.Add(ParamCnpj)
 
-                        Dim Param4 As New SqlClient.SqlParameter
-                        Param4.ParameterName = "@Descricao"
-                        Param4.DbType = DbType.String
-                        Param4.Value = "BACKUP"
-                        CmdExt0.Parameters.Add(Param4)
+                        Dim ParamDescricao As New SqlClient.SqlParameter
+                        ParamDescricao.ParameterName = "@Descricao"
+                        ParamDescricao.DbType = DbType.String
+                        ParamDescricao.Value = "BACKUP"
+                        CmdExt0.Parameters.Add(ParamDescricao)
 
-                        Dim Param5 As New SqlClient.SqlParameter
-                        Param5.ParameterName = "@Arquivo"
-                        Param5.DbType = DbType.String
-                        Param5.Value = WCnpj(CInt(Right(Secao, 1))) & DataAgendada.ToString("ddMMyyyyHHmm") & ".Zip"
-                        CmdExt0.Parameters.Add(Param5)
+                        Dim ParamArquivo As New SqlClient.SqlParameter
+                        ParamArquivo.ParameterName = "@Arquivo"
+                        ParamArquivo.DbType = DbType.String
+                        ParamArquivo.Value = WCnpj(CInt(Right(Secao, 1))) & DataAgendada.ToString("ddMMyyyyHHmm") & ".Zip"
+                        CmdExt0.Parameters.Add(ParamArquivo)
 
-                        Dim Param6 As New SqlClient.SqlParameter
-                        Param6.ParameterName = "@Conexao"
-                        Param6.DbType = DbType.String
-                        Param6.Value = Secao
+                        Dim ParamConexao As New SqlClient.SqlParameter
+                        ParamConexao.ParameterName = "@Conexao"
+                        ParamConexao.DbType = DbType.String
+                        ParamConexao.Value = Secao
 
-                        CmdExt0.Parameters.Add(Param6)
+                        CmdExt0.Parameters.Add(ParamConexao)
 
                         CmdExt0.CommandText = "Insert Into Processos(CNPJ,Inicio,Descricao,Arquivo,Conexao) values (@WCNPJ, @Inicio , @Descricao, @Arquivo, @Conexao)"
                         Dim RdProc As SqlClient.SqlDataReader = CmdExt0.ExecuteReader
