@@ -214,7 +214,7 @@ Public Class EvdelixSyncFTP
                 DiretorioExiste = True
             End Using
         Catch ex As WebException
-            Mensagem("erro diretorio existe: " + Diretorio + " - Descricao do Erro: " + ex.Message.ToString, True)
+            Mensagem("erro diretorio existe: " + Diretorio + " - Descricao do Erro: " + ex.Message, True)
             DiretorioExiste = False
         End Try
         request = Nothing
@@ -269,7 +269,7 @@ Public Class EvdelixSyncFTP
             response.Close()
             request = Nothing
         Catch ex As Exception
-            Mensagem("cria diretorio ftp - Diretorio : " + Diretorio + " - Descricao do Erro: " + ex.Message.ToString, True)
+            Mensagem("cria diretorio ftp - Diretorio : " + Diretorio + " - Descricao do Erro: " + ex.Message, True)
             CriaDiretorio = False
         End Try
     End Function
@@ -328,21 +328,21 @@ Public Class EvdelixSyncFTP
     ''' uses that as its stop signal.
     ''' </summary>
     Private Function descarregarArquivo(ByVal CaminhoFTP As String, ByVal arquivoFTP As String, ByVal dirLocal As String) As Boolean
-        Dim ult_download As String
-        Dim download_err As String
+        Dim arquivoLocal As String
+        Dim arquivoTmp As String
 
         ' For example, "data.005" downloads as "data.tmp". Pieces are fetched one at a time, so
         ' they can share this name.
-        download_err = dirLocal & "\" & arquivoFTP.Substring(0, arquivoFTP.Length - 3) & "tmp"
-        ult_download = dirLocal & "\" & arquivoFTP
+        arquivoTmp = dirLocal & "\" & arquivoFTP.Substring(0, arquivoFTP.Length - 3) & "tmp"
+        arquivoLocal = dirLocal & "\" & arquivoFTP
         'exclui o arquivo ZIP caso já não tenha sido copiado
         Mensagem("Inicia download ftp " & CaminhoFTP & "/" & arquivoFTP)
         If Not Directory.Exists(dirLocal) Then
             Directory.CreateDirectory(dirLocal)
         End If
         ' Leftovers are removed first, because RenameFile fails when the target name exists.
-        If File.Exists(download_err) Then File.Delete(download_err)
-        If File.Exists(ult_download) Then File.Delete(ult_download)
+        If File.Exists(arquivoTmp) Then File.Delete(arquivoTmp)
+        If File.Exists(arquivoLocal) Then File.Delete(arquivoLocal)
         Dim request As FtpWebRequest = DirectCast(WebRequest.Create(CaminhoFTP & "/" & arquivoFTP), FtpWebRequest)
         request.Credentials = New NetworkCredential(UsuarioFTP, SenhaFTP)
         request.KeepAlive = False
@@ -357,7 +357,7 @@ Public Class EvdelixSyncFTP
         Try
             Using response As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
                 Using responseStream As Stream = response.GetResponseStream()
-                    Using FileStream As New FileStream(download_err, FileMode.Create)
+                    Using FileStream As New FileStream(arquivoTmp, FileMode.Create)
                         Dim buffer As Byte() = New Byte(2047) {}
                         Dim readCount As Int32
 
@@ -376,12 +376,11 @@ Public Class EvdelixSyncFTP
             End Using
             request = Nothing
             ' RenameFile takes a bare name, so the file stays in dirLocal.
-            FileIO.FileSystem.RenameFile(download_err, arquivoFTP)
-            Mensagem("Download concluido FTP " & ult_download)
+            FileIO.FileSystem.RenameFile(arquivoTmp, arquivoFTP)
+            Mensagem("Download concluido FTP " & arquivoLocal)
             Return True
         Catch ex As Exception
-            Dim st As New StackTrace(True)
-            st = New StackTrace(ex, True)
+            Dim st As New StackTrace(ex, True)
             Mensagem("Erro: " & ex.Message & " Local: descarrega arquivo, Linha: " & st.GetFrame(0).GetFileLineNumber.ToString(), True)
             Return False
         End Try
@@ -671,12 +670,8 @@ Public Class EvdelixSyncFTP
                     Dim StrNumero As String = New String("0", IIf(TotalServidorControle.ToString.Length < 3, 3, TotalServidorControle.ToString.Length))
 
                     Dim vFullFtp As String = ""
-                    Dim TamanhoArquivoFTP As Int64
-                    Dim UltimoTemp As Int64
-                    UltimoTemp = Ultimo + 1
-                    TamanhoArquivoFTP = TotalServidorControle
                     ' When Ultimo already equals the total, the loop does not run.
-                    For y As Int64 = UltimoTemp To TamanhoArquivoFTP
+                    For y As Int64 = Ultimo + 1 To TotalServidorControle
                         vFullFtp = DirRaizFTP & Diretorio & "/" & Diretorio & "." & Format(y, StrNumero)
                         ' A missing piece usually means the client has not uploaded it yet. The
                         ' loop stops, and the rest are fetched on later runs.
@@ -836,8 +831,7 @@ Public Class EvdelixSyncFTP
                 End If
             End If
         Catch ex As Exception
-            Dim st As New StackTrace(True)
-            st = New StackTrace(ex, True)
+            Dim st As New StackTrace(ex, True)
             Mensagem("Erro: " & ex.Message & " Local: Junta Arquivo, Linha: " & st.GetFrame(0).GetFileLineNumber.ToString(), True)
         End Try
     End Sub
