@@ -25,8 +25,8 @@ Public Module ModuloExcluiVelhos
 
    Private Function getListaArquivosCNPJ(dir As DirectoryInfo, CNPJ As String) As IEnumerable(Of FileInfo)
       Dim lista = dir.GetFiles(CNPJ & "*.zip", SearchOption.TopDirectoryOnly)
-      Dim arquivos = (From arq In lista
-                     Order By arq.LastWriteTime).Select(Function(arq) arq)
+      Dim arquivos = From arq In lista
+                     Order By arq.LastWriteTime
       Return arquivos
 
    End Function

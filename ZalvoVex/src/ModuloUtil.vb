@@ -240,7 +240,7 @@ Public Module ModuloUtil
 
 #End Region
 
-   ''' <summary>LimpaSujeira
+   ''' <summary>LimpaSujeiraTexto
    ''' Nesta Rotina foi retirado todos os caracters que não sejam 
    ''' texto, numero, traço, ponto, ou espaço do texto original. 
    ''' Você pode adicionar ou retirar estes caracters na versão
